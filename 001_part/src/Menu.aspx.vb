@@ -1,0 +1,13 @@
+Imports System.Web
+Imports System.Web.UI
+Imports System.Web.UI.WebControls
+
+Partial Class Manager_Menu
+    Inherits admin
+
+    Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
+		Dim strTemp As String
+		strTemp = Utils.FileRead("../Manager/Template/menu.html")
+		Utils.Echo(strTemp)
+	End Sub
+End Class

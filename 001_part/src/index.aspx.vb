@@ -1,0 +1,13 @@
+Imports System.Web
+Imports System.Web.UI
+Imports System.Web.UI.WebControls
+
+Partial Class Manager_index
+	Inherits Page
+
+    Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
+        Dim strTemp As String
+        strTemp = Utils.FileRead("Template/index.html")
+        Utils.Echo(strTemp)
+    End Sub
+End Class
