@@ -82,6 +82,7 @@ Partial Class Manager_Post
             tmpstr = Utils.GetTag(tmpstr, "Chk", 1)
             tmpstr = Utils.GetTag(tmpstr, "Qq", 0)
             tmpstr = Utils.GetTag(tmpstr, "Mobi", 13)
+            tmpstr = Utils.GetTag(tmpstr, "Adv", 0)
             tmpstr = Utils.GetTag(tmpstr, "Ord", 0)
         End If
 

@@ -51,7 +51,7 @@ Public Class Manager_Visit
                     strE += tmpE
                 Next
                 body = Utils.GetTag(body, "List", strE)
-                body = Utils.GetTag(body, "Page", SQLHelper.Paging(dv.Rows.Count, pagesize, page, "?page=", False))
+                body = Utils.GetTag(body, "Page", SQLHelper.Paging(dv.Rows.Count, pagesize, page, "?web=" + webid.ToString + "&page=", False))
             End If
             dv.Dispose()
         End Using

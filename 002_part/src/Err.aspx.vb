@@ -9,7 +9,7 @@ Public Class Err
         Dim ref As String = Utils.GetQ("ref")
         If msg = "" Then msg = "未知错误！正在返回..."
         If ref = "" Then ref = "./"
-        Dim Skin As String = Utils.FileRead("template/err.wml")
+        Dim Skin As String = Utils.FileRead("Template/err.wml")
         Skin = Utils.GetTag(Skin, "Msg", HttpUtility.HtmlEncode(msg).Replace("$", "$$"))
         Skin = Utils.GetTag(Skin, "Ref", HttpUtility.HtmlEncode(ref).Replace("$", "$$"))
         Utils.Echo(Skin)

@@ -5,7 +5,7 @@ Public Class InPage
     Inherits ClsBase
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Load
         Dim id As Integer = Utils.ToInt(Utils.GetQ("id"))
-        If (id = 0) Then Response.Redirect("default.aspx")
+        If (id = 0) Then Response.Redirect("Default.aspx")
         Using Conn As New SqlConnection(SQLHelper.ConnectionStringLocalTransaction)
             Dim Dr As SqlDataReader
             Dr = SQLHelper.ExecuteReader(Conn, CommandType.Text, "SELECT [url] FROM [tblWeb] WHERE id=" & id.ToString)

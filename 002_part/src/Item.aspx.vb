@@ -5,7 +5,7 @@ Public Class Item
     Inherits ClsBase
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Load
         Dim id As Integer = Utils.ToInt(Utils.GetQ("id"))
-        If (id = 0) Then Response.Redirect("list.aspx")
+        If (id = 0) Then Response.Redirect("List.aspx")
         Dim Skin As String = Utils.FileRead("Template/Item.wml")
         Using Conn As New SqlConnection(SQLHelper.ConnectionStringLocalTransaction)
             Dim Dr As SqlDataReader
