@@ -4,7 +4,7 @@ Imports System.Web
 Imports System.Web.UI
 Imports System.Web.UI.WebControls
 
-Partial Class Manager_Action
+Partial Public Class Manager_Action
 	Inherits Page
 
 	Private Ref As String = ""

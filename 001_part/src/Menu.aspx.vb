@@ -2,7 +2,7 @@ Imports System.Web
 Imports System.Web.UI
 Imports System.Web.UI.WebControls
 
-Partial Class Manager_Menu
+Partial Public Class Manager_Menu
     Inherits admin
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load

@@ -1,7 +1,7 @@
 Imports System.Data
 Imports System.Data.SqlClient
 
-Partial Class Manager_Web
+Partial Public Class Manager_Web
     Inherits admin
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
