@@ -7,7 +7,11 @@ root=$(pwd)
 run=${RUN_DIR:-/tmp/wapdir}
 mkdir -p "$run"
 if [ "$1" = stop ]; then
-    for p in nginx mono sql; do [ -f "$run/$p.pid" ] && kill "$(cat "$run/$p.pid")"; rm -f "$run/$p.pid"; done
+    for p in nginx mono sql; do
+        [ -f "$run/$p.pid" ] || continue
+        pid=$(cat "$run/$p.pid"); rm -f "$run/$p.pid"
+        kill "$pid" && while kill -0 "$pid" 2>/dev/null; do sleep 0.2; done
+    done
     exit 0
 fi
 wait_port() {
