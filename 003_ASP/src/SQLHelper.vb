@@ -72,8 +72,8 @@ Public Class SQLHelper
         Return Math.Max(1, CInt(Math.Ceiling(recordCount / pageSize)))
     End Function
 
-    ' Admin list page links. Every caller passes False for the last argument, which changes nothing.
-    Public Shared Function Paging(ByVal recordCount As Integer, ByVal pageSize As Integer, ByVal page As Integer, ByVal url As String, ByVal showAll As Boolean) As String
+    ' Admin list page links. Every caller passes False for the last argument; no other value is asked for.
+    Public Shared Function Paging(ByVal recordCount As Integer, ByVal pageSize As Integer, ByVal page As Integer, ByVal url As String, ByVal reserved As Boolean) As String
         Dim count As Integer = PageCount(recordCount, pageSize)
         Dim sb As New StringBuilder
         sb.Append("共" & recordCount & "条 第" & page & "/" & count & "页 ")
