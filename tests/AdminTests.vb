@@ -15,6 +15,7 @@ Public Class SignInTests
     <Fact>
     Public Sub SignInOpensTheFrameAndTheMenu()
         Dim c As Client = Client.SignedIn()
+        Assert.DoesNotContain("wapadmin", c.Cookies.GetCookieHeader(New Uri("http://127.0.0.1:8080/Manager/")))
         Assert.Contains("Menu.aspx", c.Get("Manager/admin.aspx"))
         Dim menu As String = c.Get("Manager/Menu.aspx")
         Assert.Contains("Post.aspx", menu)
@@ -47,6 +48,9 @@ Public Class SignInTests
     Public Sub SignInStopsAfterOneHundredTries()
         Try
             Dim c As New Client()
+            For i As Integer = 1 To 101
+                Assert.Contains("登陆成功", c.Post("Manager/Action.aspx?Act=Login", "user=admin", "pass=wapadmin"))
+            Next
             For i As Integer = 1 To 100
                 c.Post("Manager/Action.aspx?Act=Login", "user=admin", "pass=wrong")
             Next
@@ -149,15 +153,18 @@ Public Class PostTests
         Assert.Contains("网址名称不能为空", c.Post("Manager/Post.aspx?act=save", "name=", "url=http://x.example/"))
         Assert.DoesNotContain("NoUrl", c.Get("Manager/Web.aspx"))
         Assert.True(c.AddSite("Added", "intro=hello") > 0)
+        c.Post("Manager/Post.aspx?act=save", "name=Tom & Jerry", "url=http://tj.example/", "chk=1")
+        Assert.Contains("<td>Tom &amp; Jerry</td>", c.Get("Manager/Web.aspx"))
     End Sub
 
     <Fact>
     Public Sub EditShowsTheSiteAndRefusesAnUnknownId()
         Dim c As Client = Client.SignedIn()
-        Dim id As Integer = c.AddSite("EditMe", "qq=12345")
+        Dim id As Integer = c.AddSite("EditMe", "qq=12345", "mobi=139 & 138")
         Dim form As String = c.Get("Manager/Post.aspx?id=" & id)
         Assert.Contains("value=""EditMe""", form)
         Assert.Contains("value=""12345""", form)
+        Assert.Contains("value=""139 &amp; 138""", form)
         Assert.Contains("Post.aspx?act=save&amp;id=" & id, form)
         Assert.Contains("网站修改成功", c.Post("Manager/Post.aspx?act=save&id=" & id, "name=Edited", "url=http://edited.example/", "chk=1"))
         Assert.Equal(id, c.IdOf("Edited"))

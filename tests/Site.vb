@@ -51,12 +51,13 @@ End Class
 ' A browser, or a handset (a WAP Accept header), that keeps its cookies and follows no redirect.
 Public Class Client
     Private ReadOnly Http As HttpClient
+    Public ReadOnly Cookies As New CookieContainer()
     Public Location As String
 
     Public Sub New(Optional ByVal handset As Boolean = False)
         Dim handler As New HttpClientHandler()
         handler.AllowAutoRedirect = False
-        handler.CookieContainer = New CookieContainer()
+        handler.CookieContainer = Cookies
         Http = New HttpClient(handler)
         Http.BaseAddress = New Uri("http://127.0.0.1:8080/")
         If handset Then Http.DefaultRequestHeaders.TryAddWithoutValidation("Accept", "text/vnd.wap.wml, */*")

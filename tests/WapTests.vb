@@ -101,7 +101,9 @@ Public Class WapTests
         For i As Integer = 1 To 11
             c.AddSite("WapPage" & i.ToString("00"))
         Next
+        c.Post("Manager/Post.aspx?act=save", "name=Cats & Dogs", "url=http://cd.example/", "chk=1")
         Dim first As String = New Client(True).Get("List.aspx?page=1")
+        Assert.Contains(">Cats &amp; Dogs</a>", first)
         Assert.Contains(">WapPage11</a>", first)
         Assert.DoesNotContain(">WapPage01</a>", first)
         Assert.Contains("List.aspx?page=2", first)
@@ -110,12 +112,12 @@ Public Class WapTests
 
     <Fact>
     Public Sub ItemShowsTheSiteAndSendsUnknownOrMissingIdsAway()
-        Dim id As Integer = Client.SignedIn().AddSite("ItemSite", "intro=About it")
+        Dim id As Integer = Client.SignedIn().AddSite("ItemSite", "intro=About & it")
         Dim h As New Client(True)
         Dim item As String = h.Get("Item.aspx?id=" & id)
         Assert.Contains("title=""ItemSite""", item)
         Assert.Contains("http://itemsite.example/", item)
-        Assert.Contains("About it", item)
+        Assert.Contains("About &amp; it", item)
         h.Get("Item.aspx?id=99999")
         Assert.StartsWith("/Err.aspx?msg=", h.Location)
         h.Get("Item.aspx")
@@ -189,5 +191,8 @@ Public Class WapTests
         Dim kept As String = String.Concat(Directory.GetFiles(Path.Combine(SiteFixture.Root, "web", "w")).Select(Function(f) File.ReadAllText(f)))
         Assert.Contains("user-agent: handset/" & tag, kept)
         Assert.DoesNotContain(tag & "nt", kept)
+        For Each f As String In Directory.GetFiles(Path.Combine(SiteFixture.Root, "web", "w"))
+            Assert.Equal(Net.HttpStatusCode.Forbidden, New Net.Http.HttpClient().GetAsync("http://127.0.0.1:8080/w/" & Path.GetFileName(f)).Result.StatusCode)
+        Next
     End Sub
 End Class

@@ -21,11 +21,13 @@ Partial Public Class Manager_Action
 	End Sub
 
 	Private Sub Login()
+		Application.Lock()
 		If Utils.ToInt(Utils.GetA("LogTimes")) = 0 Then
 			Utils.SetA("LogTimes", "1")
 		Else
 			Utils.SetA("LogTimes", (Utils.ToInt(Utils.GetA("LogTimes")) + 1).ToString())
 		End If
+		Application.UnLock()
 		If Utils.ToInt(Utils.GetA("LogTimes")) > 100 Then
 			Utils.JsShowInfo("超过登陆次数限制.", "", 2)
 		End If
@@ -39,10 +41,11 @@ Partial Public Class Manager_Action
 		If id = 0 Then
 			Utils.JsShowInfo("用户名和密码不存在！", "index.aspx", 1)
 		Else
+			Utils.SetA("LogTimes", "0")
 			Utils.SetS("Admin", user)
 			Utils.SetC("Web", "id", CInt(id.ToString()))
 			Utils.SetC("Web", "user", user, 0)
-			Utils.SetC("Web", "pass", pass, 0)
+			Utils.SetC("Web", "pass", Utils.GetMd5(pass, 32), 0)
 			Utils.JsShowInfo("登陆成功!", "admin.aspx", 1)
 		End If
 	End Sub

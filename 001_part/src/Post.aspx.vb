@@ -61,14 +61,14 @@ Partial Public Class Manager_Post
                 Dim [Select] As String = ""
                 Dim i As Integer
                 For i = 0 To dt.Rows.Count - 1
-                    tmpstr = Utils.GetTag(tmpstr, "Name", dt.Rows(i).Item(1).ToString())
-                    tmpstr = Utils.GetTag(tmpstr, "Short", dt.Rows(i).Item(2).ToString())
-                    tmpstr = Utils.GetTag(tmpstr, "Url", dt.Rows(i).Item(3).ToString())
-                    tmpstr = Utils.GetTag(tmpstr, "Intro", dt.Rows(i).Item(4).ToString())
+                    tmpstr = Utils.GetTag(tmpstr, "Name", Server.HtmlEncode(dt.Rows(i).Item(1).ToString()))
+                    tmpstr = Utils.GetTag(tmpstr, "Short", Server.HtmlEncode(dt.Rows(i).Item(2).ToString()))
+                    tmpstr = Utils.GetTag(tmpstr, "Url", Server.HtmlEncode(dt.Rows(i).Item(3).ToString()))
+                    tmpstr = Utils.GetTag(tmpstr, "Intro", Server.HtmlEncode(dt.Rows(i).Item(4).ToString()))
                     tmpstr = Utils.GetTag(tmpstr, "Cmd", dt.Rows(i).Item(5).ToString())
                     tmpstr = Utils.GetTag(tmpstr, "Chk", dt.Rows(i).Item(6).ToString())
-                    tmpstr = Utils.GetTag(tmpstr, "Qq", dt.Rows(i).Item(7).ToString())
-                    tmpstr = Utils.GetTag(tmpstr, "Mobi", dt.Rows(i).Item(8).ToString())
+                    tmpstr = Utils.GetTag(tmpstr, "Qq", Server.HtmlEncode(dt.Rows(i).Item(7).ToString()))
+                    tmpstr = Utils.GetTag(tmpstr, "Mobi", Server.HtmlEncode(dt.Rows(i).Item(8).ToString()))
                     tmpstr = Utils.GetTag(tmpstr, "Adv", dt.Rows(i).Item(9).ToString())
                     tmpstr = Utils.GetTag(tmpstr, "Ord", dt.Rows(i).Item(10).ToString())
                 Next

@@ -113,9 +113,9 @@ Partial Public Class Manager_Web
                         For i = pageStart To pageEnd
                             Dim strTemp As String = tempItem
                             strTemp = Utils.GetTag(strTemp, "ID", dt.Rows(i).Item(0).ToString())
-                            strTemp = Utils.GetTag(strTemp, "Name", dt.Rows(i).Item(1).ToString())
-                            strTemp = Utils.GetTag(strTemp, "Short", dt.Rows(i).Item(2).ToString())
-                            strTemp = Utils.GetTag(strTemp, "Url", dt.Rows(i).Item(3).ToString())
+                            strTemp = Utils.GetTag(strTemp, "Name", Server.HtmlEncode(dt.Rows(i).Item(1).ToString()))
+                            strTemp = Utils.GetTag(strTemp, "Short", Server.HtmlEncode(dt.Rows(i).Item(2).ToString()))
+                            strTemp = Utils.GetTag(strTemp, "Url", Server.HtmlEncode(dt.Rows(i).Item(3).ToString()))
                             strTemp = Utils.GetTag(strTemp, "Cmd", IIf(Utils.ToInt(dt.Rows(i).Item(4)) = 1, "推荐", ""))
                             strTemp = Utils.GetTag(strTemp, "Chk", IIf(Utils.ToInt(dt.Rows(i).Item(5)) = 1, "<a href=""Web.aspx?Act=save&amp;id=" + dt.Rows(i).Item(0).ToString() + """>已审</a>", "<a href=""Web.aspx?Act=save&amp;id=" + dt.Rows(i).Item(0).ToString() + """>未审</a>"))
                             strTemp = Utils.GetTag(strTemp, "Ord", dt.Rows(i).Item(9).ToString())

@@ -9,7 +9,7 @@ Public Class admin
         Dim user As String = Utils.GetC("Web", "user")
         Dim pass As String = Utils.GetC("Web", "pass")
         If user = "" OrElse pass = "" OrElse Utils.ToInt(SQLHelper.ExecuteScalar(SQLHelper.ConnectionStringLocalTransaction, CommandType.Text, "SELECT Count(*) FROM [tblSystem] WHERE [admin]=@admin AND [adminpass]=@adminpass", _
-            New SqlParameter("@admin", user), New SqlParameter("@adminpass", Utils.GetMd5(pass, 32)))) = 0 Then
+            New SqlParameter("@admin", user), New SqlParameter("@adminpass", pass))) = 0 Then
             Response.Redirect("index.aspx")
         End If
         MyBase.OnInit(e)

@@ -14,7 +14,7 @@ Public Class Item
             If Dr.HasRows Then
                 Dim srt As String = ""
                 While Dr.Read
-                    srt &= "*<a href=""Out.aspx?id=" & Dr(0).ToString() & """>" & Dr(1).ToString() & "</a><br />"
+                    srt &= "*<a href=""Out.aspx?id=" & Dr(0).ToString() & """>" & Server.HtmlEncode(Dr(1).ToString()) & "</a><br />"
                 End While
                 Skin = Utils.GetTag(Skin, "ADV", srt)
             Else
@@ -25,15 +25,15 @@ Public Class Item
             If Not Dr.Read() Then
                 Response.Redirect("Err.aspx?msg=" + Server.UrlEncode("参数错误！") + "&ref=Default.aspx")
             Else
-                Skin = Utils.GetTag(Skin, "Name", Dr(0).ToString())
-                Skin = Utils.GetTag(Skin, "Short", Dr(1).ToString())
-                Skin = Utils.GetTag(Skin, "Url", Dr(2).ToString())
-                Skin = Utils.GetTag(Skin, "Intro", Dr(3).ToString())
+                Skin = Utils.GetTag(Skin, "Name", Server.HtmlEncode(Dr(0).ToString()))
+                Skin = Utils.GetTag(Skin, "Short", Server.HtmlEncode(Dr(1).ToString()))
+                Skin = Utils.GetTag(Skin, "Url", Server.HtmlEncode(Dr(2).ToString()))
+                Skin = Utils.GetTag(Skin, "Intro", Server.HtmlEncode(Dr(3).ToString()))
                 Skin = Utils.GetTag(Skin, "Out", Dr(4).ToString())
                 Skin = Utils.GetTag(Skin, "In", Dr(5).ToString())
-                Skin = Utils.GetTag(Skin, "Qq", Dr(6).ToString())
-                Skin = Utils.GetTag(Skin, "Mobi", Dr(7).ToString())
-                Skin = Utils.GetTag(Skin, "Title", Dr(0).ToString())
+                Skin = Utils.GetTag(Skin, "Qq", Server.HtmlEncode(Dr(6).ToString()))
+                Skin = Utils.GetTag(Skin, "Mobi", Server.HtmlEncode(Dr(7).ToString()))
+                Skin = Utils.GetTag(Skin, "Title", Server.HtmlEncode(Dr(0).ToString()))
             End If
             Dr.Close()
         End Using

@@ -18,7 +18,7 @@ Public Class List
             Dr = SQLHelper.ExecuteReader(Conn, CommandType.Text, "SELECT TOP (" & Count.ToString & ") [id],[name] FROM tblWeb WHERE [adv] = 1 AND [chk] = 1 ORDER BY NEWID()")
             If Dr.HasRows Then
                 While Dr.Read
-                    srt &= "*<a href=""Out.aspx?id=" & Dr(0).ToString() & """>" & Dr(1).ToString() & "</a><br />"
+                    srt &= "*<a href=""Out.aspx?id=" & Dr(0).ToString() & """>" & Server.HtmlEncode(Dr(1).ToString()) & "</a><br />"
                 End While
                 Skin = Utils.GetTag(Skin, "ADV", srt)
             Else
@@ -46,7 +46,7 @@ Public Class List
             Else
                 srt = ""
                 For i As Integer = 0 To Dt.Rows.Count - 1
-                    srt += (i + 1).ToString & ".<a href=""Out.aspx?id=" & Dt.Rows(i)(0).ToString() & """>" & Dt.Rows(i)(1).ToString() & "</a> [<a href=""Item.aspx?id=" & Dt.Rows(i)(0).ToString() & """>详</a>]<br />"
+                    srt += (i + 1).ToString & ".<a href=""Out.aspx?id=" & Dt.Rows(i)(0).ToString() & """>" & Server.HtmlEncode(Dt.Rows(i)(1).ToString()) & "</a> [<a href=""Item.aspx?id=" & Dt.Rows(i)(0).ToString() & """>详</a>]<br />"
                 Next
                 Skin = Utils.GetTag(Skin, "List", srt)
                 Skin = Utils.GetTag(Skin, "Page", SQLHelper.WapPaging(RecordCount, PageSize, PageIndex, "List.aspx?page="))

@@ -13,7 +13,7 @@ Public Class _Default
             Dim srt As String = ""
             If Dr.HasRows Then
                 While Dr.Read
-                    srt &= "*<a href=""Out.aspx?id=" & Dr(0).ToString() & """>" & Dr(1).ToString() & "</a><br />"
+                    srt &= "*<a href=""Out.aspx?id=" & Dr(0).ToString() & """>" & Server.HtmlEncode(Dr(1).ToString()) & "</a><br />"
                 End While
                 Skin = Utils.GetTag(Skin, "ADV", srt)
             Else
@@ -27,7 +27,7 @@ Public Class _Default
             Else
                 srt = ""
                 For i As Integer = 0 To Dt.Rows.Count - 1
-                    srt &= "<a href=""Out.aspx?id=" & Dt.Rows(i)(0).ToString() & """>" & Dt.Rows(i)(1).ToString() & "</a>"
+                    srt &= "<a href=""Out.aspx?id=" & Dt.Rows(i)(0).ToString() & """>" & Server.HtmlEncode(Dt.Rows(i)(1).ToString()) & "</a>"
                     If ((i + 1) Mod 5 = 0) OrElse (i + 1 = Dt.Rows.Count) Then
                         srt &= "<br />"
                     Else
@@ -43,7 +43,7 @@ Public Class _Default
             If Dr.HasRows Then
                 b = 0
                 While Dr.Read
-                    srt += "<img src=""images/d" + IIf(b < 3, "1", "2") + ".gif"" alt=""."" /><a href=""Out.aspx?id=" + Utils.Left(Dr(0).ToString(), 16, "") + """>" + Dr(1).ToString() + "</a><br />"
+                    srt += "<img src=""images/d" + IIf(b < 3, "1", "2") + ".gif"" alt=""."" /><a href=""Out.aspx?id=" + Utils.Left(Dr(0).ToString(), 16, "") + """>" + Server.HtmlEncode(Dr(1).ToString()) + "</a><br />"
                     b += 1
                 End While
             End If

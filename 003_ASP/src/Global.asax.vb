@@ -14,8 +14,8 @@ Public Class global_asax
         tempdata = SQLHelper.ExecuteDataTable(SQLHelper.ConnectionStringLocalTransaction, CommandType.Text, "SELECT TOP 1 * FROM tblSystem", New SqlParameter() {})
         If tempdata.Rows.Count = 0 Then
             tempdata.Dispose()
-            ' UrlEncode keeps the message text valid inside the query string.
-            Response.Redirect("Err.aspx?msg=" & Server.UrlEncode("系统错误，请联系管理员！现在将链接到系统官方！") & "&ref=http://vendor.example/")
+            ' No Response exists at application start: Session_Start loads the row again and redirects.
+            Return
         End If
         If tempdata.Rows.Count = 0 Then
             tempdata.Dispose()
