@@ -36,14 +36,14 @@ Partial Public Class Manager_Action
 		If user = "" Or pass = "" Then
 			Utils.JsShowInfo("用户名和密码不能为空!", "index.aspx", 1)
 		End If
-		Dim id As Integer = SQLHelper.ExecuteScalar(SQLHelper.ConnectionStringLocalTransaction, CommandType.Text, "select Count(*) from [tblSystem] where [admin] =@admin and [adminpass]=@adminpass", _
+		Dim count As Integer = SQLHelper.ExecuteScalar(SQLHelper.ConnectionStringLocalTransaction, CommandType.Text, "select Count(*) from [tblSystem] where [admin] =@admin and [adminpass]=@adminpass", _
 			New SqlParameter("@admin", user), New SqlParameter("@adminpass", Utils.GetMd5(pass, 32)))
-		If id = 0 Then
+		If count = 0 Then
 			Utils.JsShowInfo("用户名和密码不存在！", "index.aspx", 1)
 		Else
 			Utils.SetA("LogTimes", "0")
 			Utils.SetS("Admin", user)
-			Utils.SetC("Web", "id", CInt(id.ToString()))
+			Utils.SetC("Web", "id", CInt(count.ToString()))
 			Utils.SetC("Web", "user", user, 0)
 			Utils.SetC("Web", "pass", Utils.GetMd5(pass, 32), 0)
 			Utils.JsShowInfo("登陆成功!", "admin.aspx", 1)

@@ -11,11 +11,11 @@ Public Class Manager_System
         Dim i, j As Int16
         Dim act As String
         Dim body As String
-        Dim olddv As New DataTable
+        Dim config As New DataTable
         Dim objConnection As SqlConnection
 
         If Not Application("Config") Is Nothing Then
-            olddv = DirectCast(Application("Config"), DataTable)
+            config = DirectCast(Application("Config"), DataTable)
         End If
 
         act = Utils.GetQ("act").ToLower
@@ -59,14 +59,14 @@ Public Class Manager_System
 
             Dim shut As Integer = Utils.ToInt(Utils.GetF("shut"))
             Dim chk As Integer = Utils.ToInt(Utils.GetF("chk"))
-            Dim area_bs As Integer = Utils.ToInt(Utils.GetF("access"))
+            Dim access As Integer = Utils.ToInt(Utils.GetF("access"))
             Dim page As String = Utils.GetF("page")
             Dim pagebody As String = Me.Server.HtmlEncode(Utils.GetF("pagebody"))
             Dim regexp As String = Me.Server.HtmlEncode(Utils.GetF("regexp"))
 
             objConnection = New SqlConnection(SQLHelper.ConnectionStringLocalTransaction)
             Try
-                SQLHelper.ExecuteNonQuery(objConnection, CommandType.Text, "UPDATE tblSystem SET [name]=@name,[url]=@url,[admin]=@admin" + IIf(apass = "", "", ",[adminpass]='" + Utils.GetMd5(apass, 32) + "'") + ",[nums]='" + nums + "',[adver]='" + adver + "',[shut]=" + shut.ToString + ",[checked]=" + chk.ToString + ",[access]=" + area_bs.ToString + ",[page]=@page, [pagebody]=@pagebody,[regexp]=@regexp", New SqlParameter("@name", name), New SqlParameter("@url", url), New SqlParameter("@admin", aname), New SqlParameter("@page", page), New SqlParameter("@pagebody", pagebody), New SqlParameter("@regexp", regexp))
+                SQLHelper.ExecuteNonQuery(objConnection, CommandType.Text, "UPDATE tblSystem SET [name]=@name,[url]=@url,[admin]=@admin" + IIf(apass = "", "", ",[adminpass]='" + Utils.GetMd5(apass, 32) + "'") + ",[nums]='" + nums + "',[adver]='" + adver + "',[shut]=" + shut.ToString + ",[checked]=" + chk.ToString + ",[access]=" + access.ToString + ",[page]=@page, [pagebody]=@pagebody,[regexp]=@regexp", New SqlParameter("@name", name), New SqlParameter("@url", url), New SqlParameter("@admin", aname), New SqlParameter("@page", page), New SqlParameter("@pagebody", pagebody), New SqlParameter("@regexp", regexp))
                 Application.Lock()
                 Application("Config") = SQLHelper.ExecuteDataTable(objConnection, CommandType.Text, "SELECT TOP 1 * FROM tblSystem")
                 Application.UnLock()
@@ -77,34 +77,34 @@ Public Class Manager_System
         End If
 
         body = Utils.FileRead("../Manager/Template/System.html")
-        body = Utils.GetTag(body, "Name", olddv.Rows(0)("name").ToString)
-        body = Utils.GetTag(body, "Url", olddv.Rows(0)("url").ToString)
-        body = Utils.GetTag(body, "Admin", olddv.Rows(0)("admin").ToString)
+        body = Utils.GetTag(body, "Name", config.Rows(0)("name").ToString)
+        body = Utils.GetTag(body, "Url", config.Rows(0)("url").ToString)
+        body = Utils.GetTag(body, "Admin", config.Rows(0)("admin").ToString)
 
-        arr = olddv.Rows(0)("nums").ToString().Split(","c)
+        arr = config.Rows(0)("nums").ToString().Split(","c)
         For i = 0 To arr.Length - 1
             body = Utils.GetTag(body, "Nums" + (i + 1).ToString, arr(i))
         Next i
 
-        arr = olddv.Rows(0)("adver").ToString().Split(","c)
+        arr = config.Rows(0)("adver").ToString().Split(","c)
         For j = 0 To arr.Length - 1
             body = Utils.GetTag(body, "Adver" + (j + 1).ToString, arr(j))
         Next j
 
-        body = Utils.GetTag(body, "Shut", olddv.Rows(0)("shut").ToString)
-        body = Utils.GetTag(body, "RegExp", olddv.Rows(0)("regexp").ToString)
-        body = Utils.GetTag(body, "Access", olddv.Rows(0)("access").ToString)
-        body = Utils.GetTag(body, "Chk", olddv.Rows(0)("checked").ToString)
-        body = Utils.GetTag(body, "Page", olddv.Rows(0)("page").ToString)
-        body = Utils.GetTag(body, "Pagebody", olddv.Rows(0)("pagebody").ToString)
+        body = Utils.GetTag(body, "Shut", config.Rows(0)("shut").ToString)
+        body = Utils.GetTag(body, "RegExp", config.Rows(0)("regexp").ToString)
+        body = Utils.GetTag(body, "Access", config.Rows(0)("access").ToString)
+        body = Utils.GetTag(body, "Chk", config.Rows(0)("checked").ToString)
+        body = Utils.GetTag(body, "Page", config.Rows(0)("page").ToString)
+        body = Utils.GetTag(body, "Pagebody", config.Rows(0)("pagebody").ToString)
 
-        body = Utils.GetTag(body, "Hit", olddv.Rows(0)("hit").ToString)
-        body = Utils.GetTag(body, "Hit_day", olddv.Rows(0)("hit_day").ToString)
-        body = Utils.GetTag(body, "Hit_week", olddv.Rows(0)("hit_week").ToString)
-        body = Utils.GetTag(body, "Hit_month", olddv.Rows(0)("hit_month").ToString)
-        body = Utils.GetTag(body, "Hit_year", olddv.Rows(0)("hit_year").ToString)
+        body = Utils.GetTag(body, "Hit", config.Rows(0)("hit").ToString)
+        body = Utils.GetTag(body, "Hit_day", config.Rows(0)("hit_day").ToString)
+        body = Utils.GetTag(body, "Hit_week", config.Rows(0)("hit_week").ToString)
+        body = Utils.GetTag(body, "Hit_month", config.Rows(0)("hit_month").ToString)
+        body = Utils.GetTag(body, "Hit_year", config.Rows(0)("hit_year").ToString)
 
-        olddv.Dispose()
+        config.Dispose()
         Utils.Echo(body)
     End Sub
 End Class

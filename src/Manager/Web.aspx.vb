@@ -82,8 +82,8 @@ Partial Public Class Manager_Web
                 Using cn As New SqlConnection(SQLHelper.ConnectionStringLocalTransaction)
                     Dim dt As New DataTable
                     Dim sqlstr As String = "SELECT [id],[name],[short],[url],[cmd],[chk],[out],[in],[adv],[ord] FROM [tblWeb]"
-                    Dim webName As Integer = Utils.ToInt(Utils.GetQ("Web"))
-                    Select Case webName
+                    Dim filter As Integer = Utils.ToInt(Utils.GetQ("Web"))
+                    Select Case filter
                         Case 5
                             sqlstr += " WHERE adv = 0 and cmd = 0 and chk = 1"
                         Case 4
@@ -125,7 +125,7 @@ Partial Public Class Manager_Web
                             tmpstr += strTemp
                         Next
                         temp = Utils.GetTag(temp, "List", tmpstr)
-                        temp = Utils.GetTag(temp, "Page", SQLHelper.Paging(dt.Rows.Count, pageSize, pageIndex, "?Web=" + webName.ToString() + "&page=", False))
+                        temp = Utils.GetTag(temp, "Page", SQLHelper.Paging(dt.Rows.Count, pageSize, pageIndex, "?Web=" + filter.ToString() + "&page=", False))
                     End If
                     dt.Dispose()
                 End Using

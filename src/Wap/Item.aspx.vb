@@ -12,11 +12,11 @@ Public Class Item
             Dim Count As Int16 = Utils.GetNum(CStr(ConfigDt.Rows(0)("adver")), 2)
             Dr = SQLHelper.ExecuteReader(Conn, CommandType.Text, "SELECT TOP (" & Count.ToString & ") [id],[name] FROM tblWeb WHERE [adv] = 1 AND [chk] = 1 ORDER BY [ord] DESC")
             If Dr.HasRows Then
-                Dim srt As String = ""
+                Dim links As String = ""
                 While Dr.Read
-                    srt &= "*<a href=""Out.aspx?id=" & Dr(0).ToString() & """>" & Server.HtmlEncode(Dr(1).ToString()) & "</a><br />"
+                    links &= "*<a href=""Out.aspx?id=" & Dr(0).ToString() & """>" & Server.HtmlEncode(Dr(1).ToString()) & "</a><br />"
                 End While
-                Skin = Utils.GetTag(Skin, "ADV", srt)
+                Skin = Utils.GetTag(Skin, "ADV", links)
             Else
                 Skin = Utils.GetTag(Skin, "ADV", "")
             End If

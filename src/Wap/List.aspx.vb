@@ -13,14 +13,14 @@ Public Class List
             Dim PageSize As Integer
             Dim RecordCount As Integer
             Dim SqlText As String
-            Dim srt As String = ""
+            Dim links As String = ""
             Dim Count As Int16 = Utils.GetNum(CStr(ConfigDt.Rows(0)("adver")), 1)
             Dr = SQLHelper.ExecuteReader(Conn, CommandType.Text, "SELECT TOP (" & Count.ToString & ") [id],[name] FROM tblWeb WHERE [adv] = 1 AND [chk] = 1 ORDER BY NEWID()")
             If Dr.HasRows Then
                 While Dr.Read
-                    srt &= "*<a href=""Out.aspx?id=" & Dr(0).ToString() & """>" & Server.HtmlEncode(Dr(1).ToString()) & "</a><br />"
+                    links &= "*<a href=""Out.aspx?id=" & Dr(0).ToString() & """>" & Server.HtmlEncode(Dr(1).ToString()) & "</a><br />"
                 End While
-                Skin = Utils.GetTag(Skin, "ADV", srt)
+                Skin = Utils.GetTag(Skin, "ADV", links)
             Else
                 Skin = Utils.GetTag(Skin, "ADV", "")
             End If
@@ -44,11 +44,11 @@ Public Class List
                 Skin = Utils.GetTag(Skin, "List", "没有记录<br />")
                 Skin = Utils.GetTag(Skin, "Page", "")
             Else
-                srt = ""
+                links = ""
                 For i As Integer = 0 To Dt.Rows.Count - 1
-                    srt += (i + 1).ToString & ".<a href=""Out.aspx?id=" & Dt.Rows(i)(0).ToString() & """>" & Server.HtmlEncode(Dt.Rows(i)(1).ToString()) & "</a> [<a href=""Item.aspx?id=" & Dt.Rows(i)(0).ToString() & """>详</a>]<br />"
+                    links += (i + 1).ToString & ".<a href=""Out.aspx?id=" & Dt.Rows(i)(0).ToString() & """>" & Server.HtmlEncode(Dt.Rows(i)(1).ToString()) & "</a> [<a href=""Item.aspx?id=" & Dt.Rows(i)(0).ToString() & """>详</a>]<br />"
                 Next
-                Skin = Utils.GetTag(Skin, "List", srt)
+                Skin = Utils.GetTag(Skin, "List", links)
                 Skin = Utils.GetTag(Skin, "Page", SQLHelper.WapPaging(RecordCount, PageSize, PageIndex, "List.aspx?page="))
             End If
             Dt.Dispose()
