@@ -9,7 +9,7 @@ Public Class global_asax
 
     Sub Application_Start(ByVal sender As Object, ByVal e As EventArgs)
         ' 在应用程序启动时引发
-        Dim tempdata As New DataTable
+        Dim tempdata As DataTable
         ' TOP 1 means the cached table holds at most one row.
         tempdata = SQLHelper.ExecuteDataTable(SQLHelper.ConnectionStringLocalTransaction, CommandType.Text, "SELECT TOP 1 * FROM tblSystem", New SqlParameter() {})
         If tempdata.Rows.Count = 0 Then
@@ -42,7 +42,7 @@ Public Class global_asax
         If Application("Config") Is Nothing Then
             ' Runs only when no configuration is cached yet, so a session started after an empty
             ' or failed startup load tries the same query again.
-            Dim tempdata As New DataTable
+            Dim tempdata As DataTable
             tempdata = SQLHelper.ExecuteDataTable(SQLHelper.ConnectionStringLocalTransaction, CommandType.Text, "SELECT TOP 1 * FROM tblSystem", New SqlParameter() {})
             If tempdata.Rows.Count = 0 Then
                 tempdata.Dispose()

@@ -43,7 +43,7 @@ Partial Public Class Manager_Action
 		Else
 			Utils.SetA("LogTimes", "0")
 			Utils.SetS("Admin", user)
-			Utils.SetC("Web", "id", CInt(count.ToString()))
+			Utils.SetC("Web", "id", count.ToString())
 			Utils.SetC("Web", "user", user, 0)
 			Utils.SetC("Web", "pass", Utils.GetMd5(pass, 32), 0)
 			Utils.JsShowInfo("登陆成功!", "admin.aspx", 1)

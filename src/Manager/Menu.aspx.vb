@@ -6,8 +6,6 @@ Partial Public Class Manager_Menu
     Inherits admin
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-		Dim strTemp As String
-		strTemp = Utils.FileRead("../Manager/Template/menu.html")
-		Utils.Echo(strTemp)
+		Utils.Echo(Utils.FileRead("../Manager/Template/menu.html"))
 	End Sub
 End Class

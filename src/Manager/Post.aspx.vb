@@ -39,7 +39,7 @@ Partial Public Class Manager_Post
             If id = 0 Then
                 Using cn As New SqlConnection(SQLHelper.ConnectionStringLocalTransaction)
                     SQLHelper.ExecuteNonQuery(cn, CommandType.Text, "INSERT INTO tblWeb ([name],[short],[url],[intro],[chk],[cmd],[Qq],[mobi],[adv],[ord]) VALUES (@name,@short,@url,@intro," + chk.ToString() + "," + cmd.ToString() + ",@qq,@mobi," + adv.ToString() + "," + ord.ToString() + ")", _
-                        New SqlParameter("@name", name), New SqlParameter("@short", [Short].ToString()), New SqlParameter("@url", url), New SqlParameter("@intro", intro), New SqlParameter("@qq", qq), New SqlParameter("@mobi", mobi))
+                        New SqlParameter("@name", name), New SqlParameter("@short", [Short]), New SqlParameter("@url", url), New SqlParameter("@intro", intro), New SqlParameter("@qq", qq), New SqlParameter("@mobi", mobi))
                     Utils.JsShowInfo("网站添加成功！", "?", 1)
                 End Using
             Else
@@ -58,7 +58,6 @@ Partial Public Class Manager_Post
             If dt.Rows.Count = 0 Then
                 Utils.JsShowInfo("网址不存在！", "", 1)
             Else
-                Dim [Select] As String = ""
                 Dim i As Integer
                 For i = 0 To dt.Rows.Count - 1
                     tmpstr = Utils.GetTag(tmpstr, "Name", Server.HtmlEncode(dt.Rows(i).Item(1).ToString()))

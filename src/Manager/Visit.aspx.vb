@@ -16,7 +16,7 @@ Public Class Manager_Visit
             page = 1
         End If
         Using objConnection As New SqlConnection(SQLHelper.ConnectionStringLocalTransaction)
-            Dim dv As New DataTable
+            Dim dv As DataTable
             Dim cmdText As String
             cmdText = "SELECT id, oi, via, ua, mobile, bearer, bear, xip, xurl, ip, url, refer, dtime FROM [tblVisit] WHERE webid = " + webid.ToString + " ORDER BY id DESC"
             dv = SQLHelper.ExecuteDataTable(objConnection, CommandType.Text, cmdText)

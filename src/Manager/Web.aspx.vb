@@ -80,7 +80,7 @@ Partial Public Class Manager_Web
                     pageIndex = 1
                 End If
                 Using cn As New SqlConnection(SQLHelper.ConnectionStringLocalTransaction)
-                    Dim dt As New DataTable
+                    Dim dt As DataTable
                     Dim sqlstr As String = "SELECT [id],[name],[short],[url],[cmd],[chk],[out],[in],[adv],[ord] FROM [tblWeb]"
                     Dim filter As Integer = Utils.ToInt(Utils.GetQ("Web"))
                     Select Case filter

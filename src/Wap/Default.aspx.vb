@@ -5,7 +5,7 @@ Public Class _Default
     Inherits ClsBase
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Load
         Dim Skin As String = Utils.FileRead("Template/Default.wml")
-        Dim Dt As New DataTable()
+        Dim Dt As DataTable
         Using Conn As New SqlConnection(SQLHelper.ConnectionStringLocalTransaction)
             Dim Dr As SqlDataReader
             Dim Count As Int16 = Utils.GetNum(CStr(ConfigDt.Rows(0)("adver")), 0)

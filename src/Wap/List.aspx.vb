@@ -28,7 +28,7 @@ Public Class List
             Size = Utils.GetNum(CStr(ConfigDt.Rows(0)("nums")), 2) '每页显示文章数目
             RecordCount = SQLHelper.ExecuteScalar(Conn, CommandType.Text, "SELECT COUNT(*) FROM [tblWeb] WHERE [chk] = 1 AND [cmd] = 0 AND [adv] = 0") '总的文章数目
             PageIndex = Utils.ToInt(Utils.GetQ("page")) '当前页数
-            PageSize = CInt(Size.ToString)  '每一页的文章数量
+            PageSize = Size  '每一页的文章数量
             PageCount = CInt(Math.Ceiling(RecordCount / PageSize)) '总页数
             If PageIndex <= 0 Then PageIndex = 1
             If PageIndex > PageCount Then PageIndex = PageCount
@@ -38,7 +38,6 @@ Public Class List
             Else
                 SqlText = "SELECT TOP " & PageSize.ToString & " * FROM (SELECT TOP (" & (RecordCount - PageSize * (PageIndex - 1)).ToString & ") [id],[name] FROM [tblWeb] WHERE [chk] = 1 AND [cmd] = 0 AND [adv] = 0 ORDER BY [id]) AS T ORDER BY T.id DESC"
             End If
-            Dt = New DataTable()
             Dt = SQLHelper.ExecuteDataTable(Conn, CommandType.Text, SqlText)
             If Dt.Rows.Count = 0 Then
                 Skin = Utils.GetTag(Skin, "List", "没有记录<br />")

@@ -11,7 +11,7 @@ Public Class Out
                 Response.Redirect("Err.aspx?msg=" + Server.UrlEncode("参数错误！") + "&ref=Default.aspx")
             End If
             If (Utils.GetC("Out", "Count" + id.ToString) = "") AndAlso (Utils.GetS("Out_Count_" & id.ToString) = "") AndAlso IsMobile Then
-                Utils.WebOut(Conn, "tblWeb", "id = " & id.ToString & "")
+                Utils.WebOut(Conn, "tblWeb", "id = " & id.ToString)
                 Utils.SetC("Out", "Count" + id.ToString, Now().ToString, 1)
                 Utils.SetS("Out_Count_" & id.ToString, Now().ToString)
             End If
